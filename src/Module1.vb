@@ -3,7 +3,6 @@ Module Module1
 
     Public Declare Sub Sleep Lib "kernel32" (ByVal sec As Integer)
     Public Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lplFilename As String) As Integer
-    Public Declare Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer, ByVal iniFilename As String) As Integer
 
     Public pszServer, pszPw, pszDbName, pszDir, psz接続文字列, pszTimeOut As String
     Public Const pc設定iniFile = "\設定.ini"
