@@ -67,7 +67,7 @@ Module Module1
         End Try
     End Sub
 
-    Private Function fncサーバー情報読込みini(ByVal sz値 As String, ByRef szAns As String) As Boolean
+    Private Function fncサーバー情報読込みini(ByVal szKey As String, ByRef szAns As String) As Boolean
         fncサーバー情報読込みini = False
 
         Try
@@ -87,7 +87,7 @@ Module Module1
 
             szS = Space(50)                             '50 <パラメータの数>
             strINIsection = "Connect"
-            rtn = GetPrivateProfileString(strINIsection, sz値, "", szS, 50, szFilePath)
+            rtn = GetPrivateProfileString(strINIsection, szKey, "", szS, 50, szFilePath)
             ' The return value is the number of characters copied, so an empty or missing key
             ' counts as a failure and Main stops.
             If 0 < rtn Then
@@ -107,7 +107,7 @@ Module Module1
         End Try
     End Function
 
-    Private Function fncLog保存(ByVal szSize As String) As Boolean
+    Private Function fncLog保存(ByVal szMessage As String) As Boolean
         fncLog保存 = False
         Try
             Dim f読書込みFiles1 As Integer
@@ -122,7 +122,7 @@ Module Module1
             'Log書込み
             f読書込みFiles1 = FreeFile()
             FileOpen(f読書込みFiles1, szFilePath, OpenMode.Append)
-            PrintLine(f読書込みFiles1, Format(Now(), "yyyy/MM/dd HH:mm ss") & "[s]：" & szSize)
+            PrintLine(f読書込みFiles1, Format(Now(), "yyyy/MM/dd HH:mm ss") & "[s]：" & szMessage)
             FileClose(f読書込みFiles1)
             fncLog保存 = True
 
