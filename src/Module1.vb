@@ -83,7 +83,6 @@ Module Module1
             ' The settings file is found from the current folder, not the program's folder, so the
             ' scheduler must start the tool in that folder.
             szFilePath = szCurFolder & pc設定iniFile
-            szS = szFilePath
 
             szS = Space(50)                             '50 <パラメータの数>
             strINIsection = "Connect"
