@@ -4,15 +4,15 @@ Module Kernel32
     Public Function GetPrivateProfileString(ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByRef lpReturnedString As String, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
         Dim sz As String = lpDefault
         Dim szSection As String = ""
-        Dim psz() As String
+        Dim szParts() As String
         If IO.File.Exists(lpFileName) Then
             For Each szLine As String In IO.File.ReadAllLines(lpFileName)
                 szLine = Trim(szLine)
-                psz = Split(szLine, "=", 2)
+                szParts = Split(szLine, "=", 2)
                 If szLine.StartsWith("[") And szLine.EndsWith("]") Then
                     szSection = Trim(Mid(szLine, 2, szLine.Length - 2))
-                ElseIf psz.Length = 2 AndAlso String.Compare(szSection, lpAppName, True) = 0 AndAlso String.Compare(Trim(psz(0)), lpKeyName, True) = 0 Then
-                    sz = Trim(psz(1))
+                ElseIf szParts.Length = 2 AndAlso String.Compare(szSection, lpAppName, True) = 0 AndAlso String.Compare(Trim(szParts(0)), lpKeyName, True) = 0 Then
+                    sz = Trim(szParts(1))
                     Exit For
                 End If
             Next
